@@ -194,7 +194,8 @@ Public Class csCompactMusicLibrary
 
             Dim sStatus As String = Space(128)
             mciSendString("status song mode", sStatus, 128, 0)
-            Return Trim(sStatus)
+            ' The reply ends at its NUL; the buffer keeps its length, so the padding follows it.
+            Return Trim(Split(sStatus, Chr(0))(0))
 
         End Get
     End Property
