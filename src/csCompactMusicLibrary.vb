@@ -11,7 +11,7 @@ Public Class csCompactMusicLibrary
         Get
             ' Both values are zero before a file is open or at the very start, so this guard stops
             ' "0 >= 0" from reporting a finished song.
-            Return (Not (positionInSec = 0 Or durationInSec = 0)) AndAlso (positionInSec >= durationInSec)
+            Return (Not (positionInMS = 0 Or durationInMS = 0)) AndAlso (positionInMS >= durationInMS)
         End Get
     End Property
 
@@ -79,8 +79,7 @@ Public Class csCompactMusicLibrary
     ReadOnly Property positionInSec() As Int32
         Get
             ' The division gives a Double that rounds to the nearest even integer. For example,
-            ' 199600 ms gives 200, so against a 200400 ms song endOfSong turns True about 0.8 s
-            ' early.
+            ' 199600 ms gives 200.
             Return (positionInMS / 1000)
         End Get
     End Property
@@ -203,9 +202,9 @@ Public Class csCompactMusicLibrary
     ReadOnly Property isPlaying() As Boolean
         Get
             'check, if the song is playing at current moment
-            Dim sStatus As String = Space(7)
+            Dim sStatus As String = Space(128)
             mciSendString("status song mode", sStatus, 128, 0)
-            If sStatus = "playing" Then Return True Else Return False
+            If Trim(Split(sStatus, Chr(0))(0)) = "playing" Then Return True Else Return False
 
         End Get
     End Property
