@@ -222,14 +222,14 @@ Public Class csCompactMusicLibrary
     ReadOnly Property formatDuration() As String
         Get
             'format output - for easier reading
-            Return TimeSpan.FromSeconds(CInt(durationInSec)).ToString()
+            Return TimeSpan.FromSeconds(durationInSec).ToString()
         End Get
     End Property
 
     ReadOnly Property formatPosition() As String
         Get
             'format output - for easier reading
-            Return TimeSpan.FromSeconds(CInt(positionInSec)).ToString()
+            Return TimeSpan.FromSeconds(positionInSec).ToString()
         End Get
     End Property
 
