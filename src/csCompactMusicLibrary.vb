@@ -121,7 +121,7 @@ Public Class csCompactMusicLibrary
                 mciSendString("seek song to " & theSecond, 0, 0, 0)
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.Message, " Error", 0, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, " Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
 
@@ -133,7 +133,7 @@ Public Class csCompactMusicLibrary
             ' This closes every MCI device this application opened, not only the song alias.
             mciSendString("close all", 0, 0, 0)
         Catch ex As Exception
-            MessageBox.Show(ex.Message, " Error", 0, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, " Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -145,7 +145,7 @@ Public Class csCompactMusicLibrary
                 mciSendString("stop song", 0, 0, 0)
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.Message, " Error", 0, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, " Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -157,7 +157,7 @@ Public Class csCompactMusicLibrary
                 mciSendString("pause song", 0, 0, 0)
             End If
         Catch ex As Exception
-            MessageBox.Show(ex.Message, " Error", 0, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, " Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -168,7 +168,7 @@ Public Class csCompactMusicLibrary
             ' MCI errors come back as return codes, not exceptions, so they pass silently.
             mciSendString("play song", 0, 0, 0)
         Catch ex As Exception
-            MessageBox.Show(ex.Message, " Error", 0, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, " Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -178,7 +178,7 @@ Public Class csCompactMusicLibrary
         Try
             mciSendString("resume song", 0, 0, 0)
         Catch ex As Exception
-            MessageBox.Show(ex.Message, " Error", 0, MessageBoxIcon.Error)
+            MessageBox.Show(ex.Message, " Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
