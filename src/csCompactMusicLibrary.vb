@@ -23,7 +23,7 @@ Public Class csCompactMusicLibrary
         Set(ByVal Value As String)
             ' The quotes keep paths with spaces as a single MCI argument. The getter returns this
             ' quoted form.
-            _fileToPlay = Chr(34) & Trim(Value) & Chr(34)
+            _fileToPlay = ControlChars.Quote & Trim(Value) & ControlChars.Quote
             'unload current song
             mciSendString("close song", 0, 0, 0)
             'and now load new song
@@ -194,7 +194,7 @@ Public Class csCompactMusicLibrary
             Dim sStatus As String = Space(128)
             mciSendString("status song mode", sStatus, 128, 0)
             ' The reply ends at its NUL; the buffer keeps its length, so the padding follows it.
-            Return Trim(Split(sStatus, Chr(0))(0))
+            Return Trim(Split(sStatus, ControlChars.NullChar)(0))
 
         End Get
     End Property
@@ -204,7 +204,7 @@ Public Class csCompactMusicLibrary
             'check, if the song is playing at current moment
             Dim sStatus As String = Space(128)
             mciSendString("status song mode", sStatus, 128, 0)
-            If Trim(Split(sStatus, Chr(0))(0)) = "playing" Then Return True Else Return False
+            If Trim(Split(sStatus, ControlChars.NullChar)(0)) = "playing" Then Return True Else Return False
 
         End Get
     End Property
